@@ -11,12 +11,12 @@ Imports System.Threading
 Friend NotInheritable Class Sandbox
     Implements IDisposable
 
-    Friend Const PORTS_GUID As String = "{4d36e978-e325-11ce-bfc1-08002be10318}"
+    Private Const PORTS_GUID As String = "{4d36e978-e325-11ce-bfc1-08002be10318}"
     Private Const ARBITER_KEY As String = "SYSTEM\CurrentControlSet\Control\COM Name Arbiter\Devices"
     Private Const BTHENUM_KEY As String = "SYSTEM\CurrentControlSet\Enum\BTHENUM"
     Private Const SPP_DEVICE As String = "{00001101-0000-1000-8000-00805f9b34fb}_LOCALMFG&0002"
 
-    Friend Shared ReadOnly BinFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Private Shared ReadOnly BinFolder As String = AppDomain.CurrentDomain.BaseDirectory
     Friend Shared ReadOnly LauncherExe As String = Path.Combine(BinFolder, "OseComm32.exe")
     Friend Shared ReadOnly ToolExe As String = Path.Combine(BinFolder, "tool", "OseComm32.exe")
     Friend Shared ReadOnly SettingsExe As String = Path.Combine(BinFolder, "OseComm32Settings.exe")
@@ -32,9 +32,9 @@ Friend NotInheritable Class Sandbox
     Private ReadOnly savedKeyCopies As New List(Of KeyCopy)
     Private ReadOnly savedMarkers As New Dictionary(Of String, Boolean)
     Private ReadOnly launchers As New List(Of Process)
-    Friend ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "osecomm-test-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "osecomm-test-" & Guid.NewGuid().ToString("N"))
     Friend ReadOnly InstallFolder As String = Path.Combine(Folder, "Ose Comm")
-    Friend ReadOnly EventLogFolder As String = Path.Combine(Folder, "eventlog")
+    Private ReadOnly EventLogFolder As String = Path.Combine(Folder, "eventlog")
 
     Private Class KeyCopy
         Public Values As New List(Of Tuple(Of String, Object, RegistryValueKind))
