@@ -10,8 +10,6 @@ Namespace My.Resources
 
         Private Shared resourceMan As Global.System.Resources.ResourceManager
 
-        Private Shared resourceCulture As Global.System.Globalization.CultureInfo
-
         Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
@@ -21,36 +19,27 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Shared Property Culture() As Global.System.Globalization.CultureInfo
-            Get
-                Return resourceCulture
-            End Get
-            Set(ByVal value As Global.System.Globalization.CultureInfo)
-                resourceCulture = value
-            End Set
-        End Property
-
         Friend Shared ReadOnly Property MSG_NEED_TO_INSTALL_OSECOMM() As String
             Get
-                Return ResourceManager.GetString("MSG_NEED_TO_INSTALL_OSECOMM", resourceCulture)
+                Return ResourceManager.GetString("MSG_NEED_TO_INSTALL_OSECOMM")
             End Get
         End Property
 
         Friend Shared ReadOnly Property MSG_REINSTALL_OSECOMM() As String
             Get
-                Return ResourceManager.GetString("MSG_REINSTALL_OSECOMM", resourceCulture)
+                Return ResourceManager.GetString("MSG_REINSTALL_OSECOMM")
             End Get
         End Property
 
         Friend Shared ReadOnly Property MSG_OSECOMM_IS_RUNNING() As String
             Get
-                Return ResourceManager.GetString("MSG_OSECOMM_IS_RUNNING", resourceCulture)
+                Return ResourceManager.GetString("MSG_OSECOMM_IS_RUNNING")
             End Get
         End Property
 
         Friend Shared ReadOnly Property TITLE_OSECOMM32_SETTINGS() As String
             Get
-                Return ResourceManager.GetString("TITLE_OSECOMM32_SETTINGS", resourceCulture)
+                Return ResourceManager.GetString("TITLE_OSECOMM32_SETTINGS")
             End Get
         End Property
     End Class

@@ -11,8 +11,6 @@ Namespace My.Resources
 
         Private resourceMan As Global.System.Resources.ResourceManager
 
-        Private resourceCulture As Global.System.Globalization.CultureInfo
-
         Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
@@ -22,42 +20,33 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Property Culture() As Global.System.Globalization.CultureInfo
-            Get
-                Return resourceCulture
-            End Get
-            Set(ByVal value As Global.System.Globalization.CultureInfo)
-                resourceCulture = value
-            End Set
-        End Property
-
         Friend ReadOnly Property OseCom32Icon() As System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("OseCom32Icon", resourceCulture), System.Drawing.Bitmap)
+                Return CType(ResourceManager.GetObject("OseCom32Icon"), System.Drawing.Bitmap)
             End Get
         End Property
 
         Friend ReadOnly Property STARTING() As String
             Get
-                Return ResourceManager.GetString("STARTING", resourceCulture)
+                Return ResourceManager.GetString("STARTING")
             End Get
         End Property
 
         Friend ReadOnly Property STARTING_jaJP() As String
             Get
-                Return ResourceManager.GetString("STARTING_jaJP", resourceCulture)
+                Return ResourceManager.GetString("STARTING_jaJP")
             End Get
         End Property
 
         Friend ReadOnly Property CONFIRM_RESTART() As String
             Get
-                Return ResourceManager.GetString("CONFIRM_RESTART", resourceCulture)
+                Return ResourceManager.GetString("CONFIRM_RESTART")
             End Get
         End Property
 
         Friend ReadOnly Property CONFIRM_RESTART_jaJP() As String
             Get
-                Return ResourceManager.GetString("CONFIRM_RESTART_jaJP", resourceCulture)
+                Return ResourceManager.GetString("CONFIRM_RESTART_jaJP")
             End Get
         End Property
     End Module
