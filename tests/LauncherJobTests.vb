@@ -63,4 +63,28 @@ Public Class LauncherJobTests
             Assert.Contains("RunAtStart=1", File.ReadAllLines(first.Item2))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub KeepsAToolThatTheUserSetPollingOnItsActivePort()
+        Using box As New Sandbox
+            box.Install(Sandbox.LauncherExe, Sandbox.ToolExe)
+            box.AddBluetoothPort(5, active:=True)
+            Sandbox.SetMarker("auto_restart.ini", True)
+            box.StartLauncher(box.WriteSettings(5, 0))
+
+            Assert.True(Sandbox.WaitFor(Function() box.ToolProcesses().Count = 1, 30))
+            Dim tool As Process = box.ToolProcesses()(0).Item1
+            ' The tool starts idle; its button sets it polling.
+            Dim click As New ProcessStartInfo("xdotool", "search --name ""^OseComm32 - My Port.osf$"" mousemove --window %1 60 62 click 1") With {.UseShellExecute = False}
+            Assert.True(Sandbox.WaitFor(Function()
+                                            Using xdotool As Process = Process.Start(click)
+                                                xdotool.WaitForExit()
+                                                Return xdotool.ExitCode = 0
+                                            End Using
+                                        End Function, 20))
+            Threading.Thread.Sleep(8000)
+            Assert.False(tool.HasExited)
+            Assert.DoesNotContain("Terminate and restart", box.EventLogText())
+        End Using
+    End Sub
 End Class

@@ -321,6 +321,7 @@ Public Class Form1
                 ' This checks only the registry list of Bluetooth ports, which can include ports
                 ' not present now. Presence is checked through WMI after the reset.
                 bPortActive = If(registeredPorts.Contains(selectedPort), True, False)
+                currentPort = selectedPort
                 If bPortActive And GetValueFromConfigFile(tempFolder + shortname, "RunAtStart") Then
                     'RunAtStart is 1 && portName is active
                     If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + "auto_reset_bluetooth.ini") Then
