@@ -60,6 +60,28 @@ Public Class SettingsDialogTests
     End Sub
 
     <Fact>
+    Public Sub SwitchToSingleModeTakesTheLauncherBesideTheDialog()
+        Using box As New Sandbox
+            box.Install(Sandbox.ToolExe, Nothing)
+            Dim workingDirectory As String = Environment.CurrentDirectory
+            ' Started from a shortcut that starts it in another folder.
+            Environment.CurrentDirectory = Path.GetTempPath()
+            Try
+                Using dialog As New SettingsForm
+                    dialog.Show()
+                    dialog.RB_Single.Checked = True
+                    ' Mono has no DirectorySecurity: the switch stops after the file swap.
+                    Assert.Throws(Of PlatformNotSupportedException)(Sub() dialog.BT_OK.PerformClick())
+                End Using
+            Finally
+                Environment.CurrentDirectory = workingDirectory
+            End Try
+            Assert.True(SettingsModule.IsOseComm32ExeFilesValid(box.InstallFolder))
+            Assert.True(SettingsModule.IsSingleInstanceMode(box.InstallFolder))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancelClosesWithoutAChange()
         Using box As New Sandbox
             box.Install(Sandbox.LauncherExe, Sandbox.ToolExe)

@@ -79,9 +79,8 @@ Public Class Form1
                 ' Clears any leftover copy first, because File.Move will not overwrite it.
                 File.Delete(exeFolder & "\OseComm32_org.exe")
                 File.Move(exeFolder & "\OseComm32.exe", exeFolder & "\OseComm32_org.exe")
-                ' This relative path resolves against the current working directory, so the
-                ' launcher must be present there.
-                File.Copy("OseComm32.exe", exeFolder & "\OseComm32.exe")
+                ' The launcher ships beside this program, whatever the working directory.
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OseComm32.exe"), exeFolder & "\OseComm32.exe")
                 Directory.CreateDirectory(GetOseComm32_Launcher_SettingsFolder, New DirectorySecurity(GetOseComm32_SettingsFolder, AccessControlSections.All))
                 File.WriteAllText(GetOseComm32_Launcher_SettingsFolder() & SINGLE_INSTANCE_MODE_INI, "")
             End If
