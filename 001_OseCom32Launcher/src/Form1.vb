@@ -270,7 +270,10 @@ Public Class Form1
                     End If
                 End If
             End If
+            cur.Dispose()
         Next
+        col.Dispose()
+        res.Dispose()
         Return resultPorts
     End Function
 
@@ -545,6 +548,7 @@ outer_while:
                 Dim trg = Threading.EventWaitHandle.OpenExisting(TRIGGER_RESET, Security.AccessControl.EventWaitHandleRights.Modify)
                 'Set the trigger event to require BTHService to reset Bluetooth I/F
                 trg.Set()
+                trg.Close()
             Catch ex As Exception
                 'This leads failure, when the existing trigger event is not found.
                 Return  '(nothing to do)

@@ -7,6 +7,7 @@ Imports Microsoft.Win32
 Namespace System.Management
 
     Public Class ManagementClass
+        Inherits ComponentModel.Component
         Private Const ENUM_KEY As String = "SYSTEM\CurrentControlSet\Enum"
         Private ReadOnly className As String
 
@@ -42,7 +43,7 @@ Namespace System.Management
     End Class
 
     Public Class ManagementObjectCollection
-        Implements IEnumerable
+        Implements IEnumerable, IDisposable
 
         Private ReadOnly items As List(Of ManagementObject)
 
@@ -53,9 +54,14 @@ Namespace System.Management
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return items.GetEnumerator()
         End Function
+
+        ' The registry keys are closed once read, so there is nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class ManagementObject
+        Inherits ComponentModel.Component
         Private ReadOnly properties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         Friend Sub New(deviceID As String, instanceKey As RegistryKey)
