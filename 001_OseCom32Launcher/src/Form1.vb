@@ -74,11 +74,11 @@ Public Class Form1
         Dim form As New Form1
 
         Try
-            Const form_t As Integer = 1
+            Const FILE_ARG_INDEX As Integer = 1
             Dim my_args As String() = Environment.GetCommandLineArgs
             Dim my_args1 As String
-            If my_args.Count > form_t Then
-                my_args1 = my_args(form_t)
+            If my_args.Count > FILE_ARG_INDEX Then
+                my_args1 = my_args(FILE_ARG_INDEX)
             Else
                 my_args1 = ""
             End If
