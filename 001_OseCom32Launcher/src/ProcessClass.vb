@@ -157,7 +157,7 @@ Public Class ProcessClass
     ''' Titles are read up to 255 characters, enough for the prefix test.
     ''' </summary>
     Private Shared Function EnumWindowCallBack(ByVal hWnd As IntPtr, ByVal lparam As IntPtr) As Boolean
-        If GetWindowLong(hWnd, GWL.GWL_HWNDPARENT) = CType(0, IntPtr) Then
+        If GetWindowLong(hWnd, GWL.GWL_HWNDPARENT) = IntPtr.Zero Then
             Dim pid As Integer
             GetWindowThreadProcessId(hWnd, pid)
             If pid = commProc.Id Then
