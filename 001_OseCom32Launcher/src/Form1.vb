@@ -323,7 +323,7 @@ Public Class Form1
                 registeredPorts = SearchRegisteredBluetoothPorts()
                 ' This checks only the registry list of Bluetooth ports, which can include ports
                 ' not present now. Presence is checked through WMI after the reset.
-                bPortActive = If(registeredPorts.Contains(selectedPort), True, False)
+                bPortActive = registeredPorts.Contains(selectedPort)
                 currentPort = selectedPort
                 If bPortActive And GetValueFromConfigFile(tempFolder + shortname, "RunAtStart") Then
                     'RunAtStart is 1 && portName is active
