@@ -327,7 +327,7 @@ Public Class Form1
                 currentPort = selectedPort
                 If bPortActive And GetValueFromConfigFile(tempFolder + shortname, "RunAtStart") Then
                     'RunAtStart is 1 && portName is active
-                    If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + "auto_reset_bluetooth.ini") Then
+                    If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + AUTO_RESET_BLUETOOTH_INI) Then
                         'auto_reset_bluetooth.ini exists
                         baseForm.Invoke(New ShowCheckingMessageDelegate(AddressOf baseForm.ShowCheckingMessage), selectedPort)
                         ' The service may not be listening. RequestRestartBluetooth then does
@@ -411,7 +411,7 @@ Public Class Form1
                             ' status (lookup failed) never matches, so it never triggers a
                             ' restart.
                             If commStatus = "アイドル" Or commStatus = "Idle" Or commStatus = "待機" Or commStatus = "Waiting" Then
-                                If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + "auto_restart.ini") Then
+                                If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + AUTO_RESTART_INI) Then
                                     baseForm.EventLog1.WriteEntry("Status of OseComm32_org=" + commStatus, EventLogEntryType.Warning)
                                     bRestart = True
                                 End If
@@ -428,7 +428,7 @@ Public Class Form1
                             ' port restarts the tool only when auto_restart.ini exists.
                             activePorts = SearchActiveBluetoothPorts()
                             If Not activePorts.Contains(currentPort) Then
-                                If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + "auto_restart.ini") Then
+                                If IO.File.Exists(GetOseComm32_Launcher_SettingsFolder() + AUTO_RESTART_INI) Then
                                     baseForm.EventLog1.WriteEntry("OseComm32: " + currentPort + " is not active", EventLogEntryType.Warning)
                                     bRestart = True
                                 End If
