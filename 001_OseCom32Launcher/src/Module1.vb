@@ -125,15 +125,15 @@ Module Module1
     ''' An extension key with its own shell subkey is read directly; otherwise its default value
     ''' names the file type whose shell key holds the command.
     ''' </summary>
-    Private Function FindAssociatedCommand(ByVal extName As String, ByVal extra As String) As String
+    Private Function FindAssociatedCommand(ByVal extName As String, ByVal verb As String) As String
         If ExistClassesRootKey(extName & "\shell") Then
-            Return GetShellCommandFromClassesRoot(extName, extra)
+            Return GetShellCommandFromClassesRoot(extName, verb)
         Else
             Dim fileType As String = GetDefaultValueFromClassesRoot(extName)
             If fileType.Length = 0 Then
                 Return String.Empty
             End If
-            Return GetShellCommandFromClassesRoot(fileType, extra)
+            Return GetShellCommandFromClassesRoot(fileType, verb)
         End If
     End Function
 
@@ -160,15 +160,15 @@ Module Module1
     ''' An empty verb falls back to the key's default verb, taking the first of a comma list, then
     ''' to "open".
     ''' </summary>
-    Private Function GetShellCommandFromClassesRoot(ByVal fileType As String, ByVal extra As String) As String
-        If extra.Length = 0 Then
-            extra = GetDefaultValueFromClassesRoot(fileType & "shell").Split(","c)(0)
-            If extra.Length = 0 Then
-                extra = "open"
+    Private Function GetShellCommandFromClassesRoot(ByVal fileType As String, ByVal verb As String) As String
+        If verb.Length = 0 Then
+            verb = GetDefaultValueFromClassesRoot(fileType & "shell").Split(","c)(0)
+            If verb.Length = 0 Then
+                verb = "open"
             End If
         End If
         ' For a file type "osffile" and verb "open" this reads osffile\shell\open\command.
-        Return GetDefaultValueFromClassesRoot(String.Format("{0}\shell\{1}\command", fileType, extra))
+        Return GetDefaultValueFromClassesRoot(String.Format("{0}\shell\{1}\command", fileType, verb))
     End Function
 
 End Module

@@ -122,9 +122,9 @@ Module Module1
     ''' Uses a shell key under the extension itself if present, otherwise follows its default value
     ''' to the ProgID, e.g. ".osf" → "X.Doc" → "X.Doc\shell\open\command".
     ''' </summary>
-    Private Function FindAssociatedCommand(ByVal extName As String, ByVal extra As String) As String
+    Private Function FindAssociatedCommand(ByVal extName As String, ByVal verb As String) As String
         If ExistClassesRootKey(extName & "\shell") Then
-            Return GetShellCommandFromClassesRoot(extName, extra)
+            Return GetShellCommandFromClassesRoot(extName, verb)
         End If
 
         Dim cmd = GetDefaultValueFromClassesRoot(extName)
@@ -132,7 +132,7 @@ Module Module1
             Return String.Empty
         End If
 
-        Return GetShellCommandFromClassesRoot(cmd, extra)
+        Return GetShellCommandFromClassesRoot(cmd, verb)
     End Function
 
     Private Function ExistClassesRootKey(ByVal keyName As String) As Boolean
@@ -155,18 +155,18 @@ Module Module1
         Return value
     End Function
 
-    Private Function GetShellCommandFromClassesRoot(ByVal fileType As String, ByVal extra As String) As String
+    Private Function GetShellCommandFromClassesRoot(ByVal fileType As String, ByVal verb As String) As String
         ' FindAssociatedCommand(String) always passes "open", so this branch is not taken from
         ' there.
-        If extra.Length = 0 Then
-            extra = GetDefaultValueFromClassesRoot(fileType & "shell").Split(","c)(0)
-            If extra.Length = 0 Then
-                extra = "open"
+        If verb.Length = 0 Then
+            verb = GetDefaultValueFromClassesRoot(fileType & "shell").Split(","c)(0)
+            If verb.Length = 0 Then
+                verb = "open"
             End If
         End If
 
         Return GetDefaultValueFromClassesRoot(String.Format(
-            "{0}\shell\{1}\command", fileType, extra))
+            "{0}\shell\{1}\command", fileType, verb))
     End Function
 #End Region
 
