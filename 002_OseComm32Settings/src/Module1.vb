@@ -127,12 +127,12 @@ Module Module1
             Return GetShellCommandFromClassesRoot(extName, verb)
         End If
 
-        Dim cmd = GetDefaultValueFromClassesRoot(extName)
-        If cmd.Length = 0 Then
+        Dim fileType = GetDefaultValueFromClassesRoot(extName)
+        If fileType.Length = 0 Then
             Return String.Empty
         End If
 
-        Return GetShellCommandFromClassesRoot(cmd, verb)
+        Return GetShellCommandFromClassesRoot(fileType, verb)
     End Function
 
     Private Function ExistClassesRootKey(ByVal keyName As String) As Boolean
