@@ -87,9 +87,9 @@ Module Module1
     Public Function IsOseCommRunning() As Boolean
         ' Matches by name without ".exe", so either the launcher or the original counts as
         ' running.
-        Dim pname() As Process = Process.GetProcessesByName("OseComm32")
+        Dim procs() As Process = Process.GetProcessesByName("OseComm32")
 
-        If pname.Count > 0 Then
+        If procs.Count > 0 Then
             Return True
         Else
             Return False
