@@ -37,8 +37,7 @@ Module Module1
         ' Takes the executable from the command, e.g. """C:\App\OseComm32.exe"" ""%1""" gives
         ' "C:\App\OseComm32.exe" and folder "C:\App".
         Dim exePath As String = GetPathFromCommand(openCommand)
-        Dim exeFolder As String = Path.GetDirectoryName(exePath)
-        Return exeFolder
+        Return Path.GetDirectoryName(exePath)
     End Function
 
     ''' <summary>
